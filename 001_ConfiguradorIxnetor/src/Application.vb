@@ -22,11 +22,11 @@ Public Class Application
     'Font de mensajes de sistema.
     Protected _SystemFont As Font = Nothing
     ''' <summary>
-    ''' Removing StartupPath from ExecutablePath leaves the leading backslash and the file name. For
-    ''' example, C:\App\Tool.exe becomes \Tool.exe.cfg. The file lives in per-user isolated storage,
+    ''' Removing StartupPath and the leading separator from ExecutablePath leaves the file name. For
+    ''' example, C:\App\Tool.exe becomes Tool.exe.cfg. The file lives in per-user isolated storage,
     ''' not beside the executable.
     ''' </summary>
-    Protected ConfigurationFile As String = String.Format("{0}.cfg", System.Windows.Forms.Application.ExecutablePath.Replace(System.Windows.Forms.Application.StartupPath, ""))
+    Protected ConfigurationFile As String = String.Format("{0}.cfg", System.Windows.Forms.Application.ExecutablePath.Replace(System.Windows.Forms.Application.StartupPath, "").TrimStart(Path.DirectorySeparatorChar))
     Private disposed As Boolean = False
 
 #Region "Metodos"
@@ -122,7 +122,8 @@ Public Class Application
         If System.Configuration.ConfigurationSettings.AppSettings("FileNameForExceptionLog") <> "" Then
             ArchivoALimpiar = String.Format("{0}\{1}", System.AppDomain.CurrentDomain.BaseDirectory, System.Configuration.ConfigurationSettings.AppSettings("FileNameForExceptionLog"))
         Else
-            ArchivoALimpiar = String.Format("{0}\{1}", System.AppDomain.CurrentDomain.BaseDirectory, "PegasusLog.err")
+            ' Same default name as WriteExceptionInformationToFile.
+            ArchivoALimpiar = String.Format("{0}\{1}", System.AppDomain.CurrentDomain.BaseDirectory, "ExceptionLog.log")
         End If
         Try
             If ArchivoALimpiar.Length = 0 Then Return
@@ -143,7 +144,7 @@ Public Class Application
 
     ''' <summary>
     ''' Runs on ApplicationExit. Port and speed go into the dataset before it is written to storage.
-    ''' The closing line is logged before the user log is trimmed, so a log old enough is deleted
+    ''' The closing line is logged before the logs are trimmed, so a user log old enough is deleted
     ''' along with that line. Errors are swallowed so exit is never interrupted.
     ''' </summary>
     Public Overridable Sub EndApp(ByVal sender As Object, ByVal e As System.EventArgs)
@@ -153,6 +154,7 @@ Public Class Application
             SaveUserConfiguration()
             WriteInUserLog("Finalizacion de aplicación")
             ClearUserLog()
+            ClearErrorLog()
         Catch ex As Exception
 
         End Try
@@ -494,9 +496,9 @@ Public Class Application
                             .Puerto = 1
                         End Try
                         .Velocidad = 19200
-                        .Paridad = Eihsoft.Comm.CommBase.Parity.None
+                        .Paridad = Solnetra.Comm.CommBase.Parity.None
                         .DataBits = 8
-                        .BitStop = Eihsoft.Comm.CommBase.StopBits.Onebit
+                        .BitStop = Solnetra.Comm.CommBase.StopBits.one
                     End With
                     With m_Comunicator
                         Try
