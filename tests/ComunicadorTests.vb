@@ -11,7 +11,8 @@ Public Class ComunicadorTests
         Using linea As New LineaSerie(), com As New Comunicador()
             linea.Equipo.Open()
             com.IdentificadorEquipo = 1
-            Assert.True(com.InicioModoConfiguracion(BaudRates.BR_19200, 3))
+            com.SerialPort.Puerto = 3
+            Assert.True(com.InicioModoConfiguracion())
 
             Dim cfg As cfgGral = com.LeerConfiguracionGeneral()
             Assert.Equal("-", cfg.IdentificadorEquipo)
@@ -24,7 +25,7 @@ Public Class ComunicadorTests
             cfg.CantBytesMaximaXSemana = 50000
             cfg.ResetWatchDog = 600
             cfg.comID(0) = 4660
-            Assert.True(com.GrabarConfiguracionGeneral(cfg))
+            Assert.True(com.GrabarConfiguracionGeneral(cfg, 1, 3, False, False))
 
             Dim leida As cfgGral = com.LeerConfiguracionGeneral()
             Assert.Equal("Equipo Norte 12345", leida.IdentificadorEquipo)

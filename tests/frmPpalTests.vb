@@ -19,6 +19,8 @@ Public Class frmPpalTests
             pr.btnLeer.PerformClick()
             Assert.Equal("Equipo Sur", CType(pr.pgConfiguracion.SelectedObject, cfgGral).IdentificadorEquipo)
             pr.Close()
+            ap.Dispose()
+            Assert.False(ap.Comunicador.SerialPort.IsOpen)
         End Using
     End Sub
 End Class

@@ -31,7 +31,7 @@ Namespace Solnetra.Comm
             Public revents As Short
         End Structure
 
-        <DllImport("libc", SetLastError:=True)>
+        <DllImport("libc")>
         Private Shared Function poll(ByRef fds As PollFd, ByVal nfds As UInteger, ByVal timeout As Integer) As Integer
         End Function
 
