@@ -55,6 +55,23 @@ Public Class ApplicationTests
     End Sub
 
     <Fact>
+    Public Sub IdentificadorNoNumericoDejaElPuertoConfigurado()
+        ' Un dominio aparte lee la configuración con CommIdent no numérico.
+        Dim ajustes As New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory, .ConfigurationFile = Log("CommIdentNoNumerico.config")}
+        File.WriteAllText(ajustes.ConfigurationFile, File.ReadAllText(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile).Replace("value=""1""", "value=""x"""))
+        Dim dominio As AppDomain = AppDomain.CreateDomain("CommIdentNoNumerico", Nothing, ajustes)
+        dominio.DoCallBack(AddressOf LeerComunicador)
+        Assert.Equal("0 3", dominio.GetData("Comunicador"))
+        AppDomain.Unload(dominio)
+    End Sub
+
+    Private Shared Sub LeerComunicador()
+        Using ap As New Application
+            AppDomain.CurrentDomain.SetData("Comunicador", ap.Comunicador.IdentificadorEquipo & " " & ap.Comunicador.SerialPort.Puerto)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ErroresQuedanRegistrados()
         Using ap As New Application
             ap.WriteExceptionInformationToFile(New Exception("externa", New Exception("media", New Exception("interna"))))

@@ -76,6 +76,12 @@ Public Class ComunicadorTests
             Assert.Equal(2, com.GetCurrentStatistics.SinRta)
 
             com.SerialPort.Close()
+            ' Un puerto de 10 en adelante también cambia el nombre: COM12 no existe.
+            com.SerialPort.Puerto = 12
+            com.SerialPort.DataBits = 7
+            ex = Assert.Throws(Of Exception)(Function() com.EnviarPaquete(paquete, 1, 1))
+            Assert.Equal("No se puede abrir el puerto de comunicaciones", ex.Message)
+            Assert.Equal(7, com.SerialPort.CurrentSettings.dataBits)
             com.SerialPort.Puerto = 5
             ex = Assert.Throws(Of Exception)(Function() com.EnviarPaquete(paquete, 1, 1))
             Assert.Equal("No se puede abrir el puerto de comunicaciones", ex.Message)
@@ -87,6 +93,7 @@ Public Class ComunicadorTests
         Dim cfg As New cfgGral(PAQUETE_CEROS & New String("0"c, 140))
         Assert.Throws(Of ArgumentOutOfRangeException)(Sub() cfg.IdentificadorEquipo = New String("x"c, 19))
         Assert.Throws(Of ArgumentOutOfRangeException)(Sub() cfg.Mail = New String("x"c, 31))
+        Assert.Equal("-", New cfgGral().IdentificadorEquipo)
         Dim ex As Exception = Assert.Throws(Of Exception)(Function() New cfgGral(PAQUETE_CEROS & "00"))
         Assert.Equal("Error leyendo el paquete recibido de Configuración General", ex.Message)
         Assert.NotNull(ex.InnerException)

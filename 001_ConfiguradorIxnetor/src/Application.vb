@@ -180,8 +180,9 @@ Public Class Application
             IsoStream = New IsolatedStorageFileStream(Me.ConfigurationFile, FileMode.Open, IsolatedStorageFile.GetUserStoreForDomain)
             Try
                 UserConfig.ReadXml(IsoStream)
-                IsoStream.Close()
             Catch
+            Finally
+                IsoStream.Close()
             End Try
         End If
     End Sub
@@ -366,7 +367,7 @@ Public Class Application
         ' When the row is missing it is created holding the default, so the default is kept in
         ' memory and persisted by the next save.
         If dr Is Nothing Then
-            If Not defaultValue = Double.NaN Then
+            If Not Double.IsNaN(defaultValue) Then
                 dr = GetUserConfigurationRow(owner, propertyName, True)
                 dr.NumericValue = defaultValue
                 Return defaultValue
@@ -374,7 +375,7 @@ Public Class Application
         Else
             Return dr.NumericValue
         End If
-        If defaultValue = Double.NaN Then Throw New IndexOutOfRangeException
+        If Double.IsNaN(defaultValue) Then Throw New IndexOutOfRangeException
     End Function
 
     Public Overridable Function GetUserConfigurationDate(ByVal owner As String, _
@@ -486,9 +487,14 @@ Public Class Application
                     m_Comunicator.EsperaSegundos = 10
                     m_Comunicator.ClosePort = False
 
-                    ' A missing or non-numeric CommIdent setting throws here. The outer catch then
-                    ' sets the identifier to 0 and logs the error.
-                    m_Comunicator.IdentificadorEquipo = CType(System.Configuration.ConfigurationSettings.AppSettings("CommIdent"), Byte)
+                    ' A non-numeric CommIdent setting throws here. The catch then sets the
+                    ' identifier to 0 and logs the error, and the port is still set up.
+                    Try
+                        m_Comunicator.IdentificadorEquipo = CType(System.Configuration.ConfigurationSettings.AppSettings("CommIdent"), Byte)
+                    Catch ex As System.Exception
+                        m_Comunicator.IdentificadorEquipo = 0
+                        WriteExceptionInformationToFile(ex)
+                    End Try
                     With m_Comunicator.SerialPort
                         Try
                             .Puerto = Convert.ToInt32(Me.GetUserConfigurationDouble("COMM", "PUERTO", 3))

@@ -47,9 +47,8 @@ Public Class PuertoSerie
             Return m_Puerto
         End Get
         Set(ByVal Value As Integer)
-            ' Negative values throw. Values 0 to 9 rebuild the port name, e.g. 3 gives
-            ' "COM3:", and raise ParameterChange. Values of 10 or more only store the number,
-            ' so the port name keeps its previous value and no event is raised.
+            ' Negative values throw. Other values rebuild the port name, e.g. 3 gives "COM3:"
+            ' and 12 gives "COM12:", and raise ParameterChange.
             Select Case Value
                 Case Is < 0
                     Throw New ApplicationException("El puerto especificado es inválido")
@@ -59,6 +58,8 @@ Public Class PuertoSerie
                     OnParameterChange()
                 Case Else
                     m_Puerto = Value
+                    m_SerialPort = "COM" & m_Puerto.ToString & ":"
+                    OnParameterChange()
             End Select
         End Set
     End Property
@@ -175,13 +176,16 @@ Public Class PuertoSerie
     End Sub
 
     ''' <summary>
-    ''' A new settings object is built on every call. Only port name, speed and handshake go
-    ''' through SetStandard.
+    ''' A new settings object is built on every call. Port name, speed and handshake go through
+    ''' SetStandard; data bits, parity and stop bits are set after it.
     ''' </summary>
     Protected Overrides Function CommSettings() As CommBaseSettings
         m_Settings = New ModBusAsciiSettings
         With m_Settings
             .SetStandard(m_SerialPort, Velocidad, HandShaking)
+            .dataBits = DataBits
+            .parity = Paridad
+            .stopBits = BitStop
             .autoReopen = True
             .rxTerminator = Me._RxTerminator
             .cantBytesrxTerminator = Me._cantBytesRxTerm

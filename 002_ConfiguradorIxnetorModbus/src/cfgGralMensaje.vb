@@ -144,6 +144,7 @@ Public Class cfgGral
     Friend Sub New()
         ' Indexes 0 to 4 exist, but only 0 to 3 are read or written.
         ReDim m_comId(4)
+        m_Ident = String.Empty
         _PaqueteModbus = String.Empty
     End Sub
 

@@ -123,6 +123,10 @@ Namespace Solnetra.Comm
     Public Class CommBaseSettings
         Public port As String = "COM1:"
         Public autoReopen As Boolean
+        ' Kept for the caller: the file has no framing to set.
+        Public dataBits As Integer = 8
+        Public parity As CommBase.Parity
+        Public stopBits As CommBase.StopBits
 
         Public Sub SetStandard(ByVal port As String, ByVal baudRate As Integer, ByVal handshake As CommBase.Handshake)
             Me.port = port
