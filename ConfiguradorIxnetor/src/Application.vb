@@ -39,7 +39,7 @@ Public Class Application
         Dim oMensaje As New StringBuilder("")
         With oMensaje
             .AppendFormat("La aplicación ha generado un error. {0} La información del mismo ha sido almacenada.", Environment.NewLine)
-            .AppendFormat("[{0}]", e.Exception.Message.ToString)
+            .AppendFormat("[{0}]", e.Exception.Message)
         End With
         MessageBox.Show(oMensaje.ToString, Me.AppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
     End Sub 'General_Error
@@ -54,18 +54,18 @@ Public Class Application
             End If
             Dim unaException As Exception = CType(e.ExceptionObject, Exception)
             With oMensaje
-                .AppendFormat("Tipo: {0}{1}", New Object() {e.ExceptionObject.GetType().ToString(), System.Environment.NewLine})
-                .AppendFormat("Descripcion: {0}{1}", New Object() {unaException.Message, System.Environment.NewLine})
-                If unaException.StackTrace.ToString().Length > 0 Then
-                    .AppendFormat("StackTrace: {0}{1}", New Object() {unaException.StackTrace.ToString(), System.Environment.NewLine})
+                .AppendFormat("Tipo: {0}{1}", e.ExceptionObject.GetType().ToString(), System.Environment.NewLine)
+                .AppendFormat("Descripcion: {0}{1}", unaException.Message, System.Environment.NewLine)
+                If unaException.StackTrace.Length > 0 Then
+                    .AppendFormat("StackTrace: {0}{1}", unaException.StackTrace, System.Environment.NewLine)
                 Else
-                    .AppendFormat("StackTrace: ---- {0}", New Object() {System.Environment.NewLine})
+                    .AppendFormat("StackTrace: ---- {0}", System.Environment.NewLine)
                 End If
             End With
         Else
             With oMensaje
-                .AppendFormat("Tipo: {0}{1}", New Object() {e.ExceptionObject.GetType().ToString(), System.Environment.NewLine})
-                .AppendFormat("Descripcion: {0}{1}", New Object() {e.ExceptionObject.ToString(), System.Environment.NewLine})
+                .AppendFormat("Tipo: {0}{1}", e.ExceptionObject.GetType().ToString(), System.Environment.NewLine)
+                .AppendFormat("Descripcion: {0}{1}", e.ExceptionObject.ToString(), System.Environment.NewLine)
             End With
         End If
 
@@ -233,19 +233,18 @@ Public Class Application
             With msg
                 .AppendFormat("{0}********* Exception Information Record ********* {0}", Environment.NewLine)
                 .AppendFormat("{0}Date Time: {1}{0}", Environment.NewLine, Date.Now.ToString)
-                .AppendFormat("{0}Main Exception Information: {1}", Environment.NewLine, exception.Message.ToString)
+                .AppendFormat("{0}Main Exception Information: {1}", Environment.NewLine, exception.Message)
                 If Not (exception.StackTrace Is Nothing) Then
-                    .AppendFormat("{0}StackTrace Information:{0}{1}", Environment.NewLine, exception.StackTrace.ToString())
+                    .AppendFormat("{0}StackTrace Information:{0}{1}", Environment.NewLine, exception.StackTrace)
                 Else
                     .AppendFormat("{0}No additional StackTrace Information.-{0}", Environment.NewLine)
                 End If
 
-                Dim inex As Exception = Nothing
-                inex = exception.InnerException
+                Dim inex As Exception = exception.InnerException
 
                 ' Walks the whole inner chain from outer to inner, recording only each message.
                 While Not (inex Is Nothing)
-                    .AppendFormat("{0}Inner Exception Information:{0} {1}", Environment.NewLine, inex.Message.ToString)
+                    .AppendFormat("{0}Inner Exception Information:{0} {1}", Environment.NewLine, inex.Message)
                     inex = inex.InnerException
                 End While
                 .AppendFormat("{0}************ End Exception Record **************{0}", Environment.NewLine)

@@ -42,20 +42,20 @@ Module modConfiguradorIxnetor
 
             Select Case Intervalo
                 Case IntervalosFechas.Año
-                    Resultado = Convert.ToDouble(Tiempos.TotalDays) / 365
+                    Resultado = Tiempos.TotalDays / 365
                 Case IntervalosFechas.Dia
-                    Resultado = Convert.ToDouble(Tiempos.TotalDays)
+                    Resultado = Tiempos.TotalDays
                 Case IntervalosFechas.Hora
-                    Resultado = Convert.ToDouble(Tiempos.TotalHours)
+                    Resultado = Tiempos.TotalHours
                 Case IntervalosFechas.Mes
                     ' Months and years use fixed 30 and 365 days, so 60 days gives 2 months.
-                    Resultado = Convert.ToDouble(Tiempos.TotalDays) / 30
+                    Resultado = Tiempos.TotalDays / 30
                 Case IntervalosFechas.Milisegundos
-                    Resultado = Convert.ToDouble(Tiempos.TotalMilliseconds)
+                    Resultado = Tiempos.TotalMilliseconds
                 Case IntervalosFechas.Minutos
-                    Resultado = Convert.ToDouble(Tiempos.TotalMinutes)
+                    Resultado = Tiempos.TotalMinutes
                 Case IntervalosFechas.Segundos
-                    Resultado = Convert.ToDouble(Tiempos.TotalSeconds)
+                    Resultado = Tiempos.TotalSeconds
                 Case IntervalosFechas.Ticks
                     Resultado = Convert.ToDouble(Tiempos.Ticks)
             End Select

@@ -28,25 +28,25 @@ Module CommonFunctions
                 Case IntervalosFechas.Año
                     ' Years and months are approximations, 365 and 30 days each. For example,
                     ' 45 days gives 1.5 months.
-                    Resultado = Convert.ToDouble(coResultado.TotalDays) / 365
+                    Resultado = coResultado.TotalDays / 365
 
                 Case IntervalosFechas.Dia
-                    Resultado = Convert.ToDouble(coResultado.TotalDays)
+                    Resultado = coResultado.TotalDays
 
                 Case IntervalosFechas.Hora
-                    Resultado = Convert.ToDouble(coResultado.TotalHours)
+                    Resultado = coResultado.TotalHours
 
                 Case IntervalosFechas.Mes
-                    Resultado = Convert.ToDouble(coResultado.TotalDays) / 30
+                    Resultado = coResultado.TotalDays / 30
 
                 Case IntervalosFechas.Milisegundos
-                    Resultado = Convert.ToDouble(coResultado.TotalMilliseconds)
+                    Resultado = coResultado.TotalMilliseconds
 
                 Case IntervalosFechas.Minutos
-                    Resultado = Convert.ToDouble(coResultado.TotalMinutes)
+                    Resultado = coResultado.TotalMinutes
 
                 Case IntervalosFechas.Segundos
-                    Resultado = Convert.ToDouble(coResultado.TotalSeconds)
+                    Resultado = coResultado.TotalSeconds
 
                 Case IntervalosFechas.Ticks
                     Resultado = Convert.ToDouble(coResultado.Ticks)

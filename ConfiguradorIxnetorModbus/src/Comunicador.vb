@@ -215,7 +215,7 @@ Public Class Comunicador
                 Catch ex As Exception
                 End Try
                 ' Takes the speed from the member name, e.g. BR_19200 gives 19200.
-                .Velocidad = Convert.ToInt32([Enum].GetName(GetType(BaudRates), velocidad).Replace("BR_", "").ToString())
+                .Velocidad = Convert.ToInt32([Enum].GetName(GetType(BaudRates), velocidad).Replace("BR_", ""))
                 .Puerto = numPuerto
             End With
             ' Short waits with many attempts (1 s x 15) while the modem switches mode. Returns
@@ -260,7 +260,7 @@ Public Class Comunicador
                     If .IsOpen Then .Close()
                 Catch ex As Exception
                 End Try
-                .Velocidad = Convert.ToInt32([Enum].GetName(GetType(BaudRates), velocidad).Replace("BR_", "").ToString())
+                .Velocidad = Convert.ToInt32([Enum].GetName(GetType(BaudRates), velocidad).Replace("BR_", ""))
                 .Puerto = numPuerto
             End With
             Dim respuesta As String = Me.EnviarPaquete(coEstado, 3, 3)
@@ -307,7 +307,7 @@ Public Class Comunicador
             Dim respuesta As String = Me.EnviarPaquete(coPaquete, segundosEspera, reintentos)
             ' True only when a reply passed VerificarRespuesta. An empty result means all
             ' attempts failed.
-            Return Convert.ToBoolean(respuesta.Length > 0)
+            Return respuesta.Length > 0
         Catch ex As Exception
             Throw ex
         Finally
@@ -322,8 +322,7 @@ Public Class Comunicador
     Public Function GrabarConfiguracionGeneral(ByVal ocfgGral As cfgGral, ByVal segundosEspera As Integer, ByVal reintentos As Byte, _
                                                ByVal ResetEquipo As Boolean, ByVal BorrarRegistros As Boolean) As Boolean
         Try
-            Dim salida As Boolean = Me.GrabarConfiguracionGeneral(ocfgGral, segundosEspera, reintentos)
-            Return salida
+            Return Me.GrabarConfiguracionGeneral(ocfgGral, segundosEspera, reintentos)
         Catch ex As Exception
             Throw ex
         Finally
@@ -349,7 +348,7 @@ Public Class Comunicador
             ' Uses a fixed 3 s wait and 3 attempts, whatever EsperaSegundos and Reintentos
             ' hold.
             Dim respuesta As String = Me.EnviarPaquete(coPaquete, 3, 3)
-            Return Convert.ToBoolean(respuesta.Length > 0)
+            Return respuesta.Length > 0
         Catch ex As Exception
             Throw ex
         Finally

@@ -149,7 +149,7 @@ Public Class PuertoSerie
         Dim b(0) As Byte
         b(0) = ch
         Dim str As String = Encoding.ASCII.GetString(b)
-        RaiseEvent ReadChar(str.ToString)
+        RaiseEvent ReadChar(str)
     End Sub
 
     Protected Overrides Sub OnBreak()
