@@ -424,7 +424,7 @@ Public Class Comunicador
                             'Si está creciendo la longitud del mensaje
                             'Reseteo la fecha de la ultima recepción
                             'En vez de tratar de leer, paferimos permanecer en el ciclo
-                        ElseIf m_ModbusResponse.EndsWith(Convert.ToChar(13) & Convert.ToChar(10)) Then
+                        ElseIf m_ModbusResponse.EndsWith(vbCrLf) Then
                             Exit Do
                         End If
                     End If

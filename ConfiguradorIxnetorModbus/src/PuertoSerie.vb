@@ -31,7 +31,7 @@ Public Class PuertoSerie
     ''' <summary>
     ''' CR LF ends each received frame. _cantBytesRxTerm must equal this string's length.
     ''' </summary>
-    Private _RxTerminator As String = Convert.ToChar(13).ToString & Convert.ToChar(10).ToString
+    Private _RxTerminator As String = vbCrLf
     Private _cantBytesRxTerm As Integer = 2
     ''' <summary>
     ''' Modbus ASCII frames start with a colon.
