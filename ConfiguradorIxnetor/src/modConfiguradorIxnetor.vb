@@ -12,10 +12,10 @@ Module modConfiguradorIxnetor
 
     <STAThread()>
     Public Sub Main()
-        Dim m() As Process = Process.GetProcessesByName("ConfiguradorIxnetor")
+        Dim procesos() As Process = Process.GetProcessesByName("ConfiguradorIxnetor")
         ' The process list includes this copy, so one match means no other instance. Any other
         ' count shows the warning, including zero when the executable runs under another name.
-        If m.Length = 1 Then
+        If procesos.Length = 1 Then
             System.Windows.Forms.Application.EnableVisualStyles()
             System.Windows.Forms.Application.DoEvents()
             Dim AP As New Application

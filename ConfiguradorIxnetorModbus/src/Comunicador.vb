@@ -398,7 +398,7 @@ Public Class Comunicador
             ' Characters 3-4 of the packet are passed to VerificarRespuesta to match the reply
             ' to this request. The packet must be at least 5 characters long, or Substring
             ' throws.
-            Dim instrAdress As String = paquete.Substring(3, 2)
+            Dim funcion As String = paquete.Substring(3, 2)
             For i As Integer = 1 To reintentos
                 m_ModbusResponse = ""
                 ' When not serial, nothing is sent and Enviados stays the same. The attempt
@@ -437,7 +437,7 @@ Public Class Comunicador
                 Loop
                 ' Each attempt adds to exactly one of RtasValidas, RtaInvalidas or SinRta.
                 If m_ModbusResponse.Length > 0 Then
-                    If AsciiProtocol.VerificarRespuesta(m_ModbusResponse, instrAdress) Then
+                    If AsciiProtocol.VerificarRespuesta(m_ModbusResponse, funcion) Then
                         'Anotamos la recepción
                         m_Estadisticas.RtasValidas += 1
                         Exit For
