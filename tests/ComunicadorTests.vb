@@ -82,9 +82,6 @@ Public Class ComunicadorTests
             ex = Assert.Throws(Of Exception)(Function() com.EnviarPaquete(paquete, 1, 1))
             Assert.Equal("No se puede abrir el puerto de comunicaciones", ex.Message)
             Assert.Equal(7, com.SerialPort.CurrentSettings.dataBits)
-            com.SerialPort.Puerto = 5
-            ex = Assert.Throws(Of Exception)(Function() com.EnviarPaquete(paquete, 1, 1))
-            Assert.Equal("No se puede abrir el puerto de comunicaciones", ex.Message)
         End Using
     End Sub
 

@@ -52,10 +52,6 @@ Public Class PuertoSerie
             Select Case Value
                 Case Is < 0
                     Throw New ApplicationException("El puerto especificado es inválido")
-                Case Is < 10
-                    m_Puerto = Value
-                    m_SerialPort = "COM" & m_Puerto.ToString & ":"
-                    OnParameterChange()
                 Case Else
                     m_Puerto = Value
                     m_SerialPort = "COM" & m_Puerto.ToString & ":"
